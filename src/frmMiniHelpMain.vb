@@ -52,11 +52,11 @@ Public Class frmMiniHelpMain
         If BeforeFileDt <> dt Then
             '更新されていた
 
-            '設定をリロード
-            ReadAndSetSettingFiles()
-
             '最終更新日時を保存
             BeforeFileDt = dt
+
+            '設定をリロード
+            ReadAndSetSettingFiles()
 
         End If
 
@@ -72,8 +72,10 @@ Public Class frmMiniHelpMain
         Dim ret As String = getXmlInSettingAll()
         ' On the first read strDebug is still "", so this line is never logged at startup.
         DebugLog("ret:[" & ret & "]")
-        ' The string is empty only when loading the XML throws. Missing tags still yield six tabs.
+        ' The string is empty only when reading or loading the XML throws. Missing tags still yield
+        ' six tabs. The stored write time is cleared so that the next tick reads the file again.
         If ret = "" Then
+            BeforeFileDt = Nothing
             Exit Sub
         End If
 
@@ -126,6 +128,7 @@ Public Class frmMiniHelpMain
             Me.Visible = True
         ElseIf strFlag = "View" Or strFlag = "Refresh" Then
             '表示＆再取得
+            Me.Visible = True
             If strUrl <> "" Then
                 Try
                     DebugLog("URL変更実行")
@@ -152,16 +155,16 @@ Public Class frmMiniHelpMain
         Dim xmlNode As XmlNode
         Dim strReturnText As String = ""
 
-        'XMLファイルを開く
-        Dim fs As New FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-        Dim tr As TextReader
-        ' The bytes are always decoded as UTF-8, whatever the XML declaration says.
-        tr = New StreamReader(fs, System.Text.Encoding.GetEncoding("UTF-8"))
-        Dim xmlString As String
-        xmlString = tr.ReadToEnd()
-        tr.Close()
-
         Try
+            'XMLファイルを開く
+            Dim fs As New FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            Dim tr As TextReader
+            ' The bytes are always decoded as UTF-8, whatever the XML declaration says.
+            tr = New StreamReader(fs, System.Text.Encoding.GetEncoding("UTF-8"))
+            Dim xmlString As String
+            xmlString = tr.ReadToEnd()
+            tr.Close()
+
             xmlDoc.LoadXml(xmlString)
             ' strTag is an XPath expression. Missing nodes and parse errors both return "".
             xmlNode = xmlDoc.SelectSingleNode(strTag)
@@ -185,15 +188,15 @@ Public Class frmMiniHelpMain
         Dim xmlNode As XmlNode
         Dim strReturnText As String = ""
 
-        'XMLファイルを開く
-        Dim fs As New FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-        Dim tr As TextReader
-        tr = New StreamReader(fs, System.Text.Encoding.GetEncoding("UTF-8"))
-        Dim xmlString As String
-        xmlString = tr.ReadToEnd()
-        tr.Close()
-
         Try
+            'XMLファイルを開く
+            Dim fs As New FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            Dim tr As TextReader
+            tr = New StreamReader(fs, System.Text.Encoding.GetEncoding("UTF-8"))
+            Dim xmlString As String
+            xmlString = tr.ReadToEnd()
+            tr.Close()
+
             xmlDoc.LoadXml(xmlString)
             ' "//" matches the first such element at any depth.
             xmlNode = xmlDoc.SelectSingleNode("//Debug")

@@ -112,11 +112,14 @@ Public Class HelpWindowTests
     End Sub
 
     <Fact>
-    Public Sub ViewSkipsAMalformedUrlAndRefreshTriesAgain()
+    Public Sub ViewShowsTheWindowSkipsAMalformedUrlAndRefreshTriesAgain()
         WriteIni("TRUE", "Show", "", "", "", "", "")
         Start()
+        WriteIni("TRUE", "Hide", "", "", "", "", "")
+        Assert.True(WaitFor(Function() Window().Contains("IsUnMapped")))
         WriteIni("TRUE", "View", "", "", "", "", "not a url")
         Assert.True(WaitFor(Function() Log().Contains("URL変更実行")))
+        Assert.True(WaitFor(Function() Window().Contains("IsViewable")))
         WriteIni("TRUE", "Refresh", "100", "200", "", "", "file://" & dir & "/help.html")
         Assert.True(WaitFor(Function() Value(Window(), "Absolute upper-left X") = 200))
         Assert.Equal(2, Regex.Matches(Log(), "URL変更実行").Count)
@@ -142,7 +145,7 @@ Public Class HelpWindowTests
     End Sub
 
     <Fact>
-    Public Sub AFileThatIsNotWellFormedChangesNothing()
+    Public Sub AFileThatIsNotWellFormedOrMissingChangesNothing()
         WriteIni("TRUE", "Show", "100", "200", "", "", "")
         Start()
         Write("<VellaBex><Flag>Hide</Flag><Left>10</Left>")
@@ -150,6 +153,8 @@ Public Class HelpWindowTests
         Dim info = Window()
         Assert.Contains("IsViewable", info)
         Assert.Equal(200, Value(info, "Absolute upper-left X"))
+        File.Delete(Path.Combine(dir, "VellaBexIni.xml"))
+        Threading.Thread.Sleep(1000)
         WriteIni("TRUE", "Show", "", "60", "", "", "")
         Assert.True(WaitFor(Function() Value(Window(), "Absolute upper-left X") = 60))
     End Sub
