@@ -23,7 +23,7 @@ Public Class frmMiniHelpMain
         End If
     End Sub
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmMiniHelpMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         gSettingFile = Path.Combine(Application.StartupPath, "VellaBexIni.xml")
         gDebugFile = Path.Combine(Application.StartupPath, "VellaBex_DebugLog.txt")
         strNowUrl = ""
